@@ -252,7 +252,8 @@ namespace FenriRio.IO
             else
             {
                 TextWriter tw = new StreamWriter(path);
-                tw.WriteLine(Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0"));
+                result = Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0");
+                tw.WriteLine(result);
                 tw.Close();
             }
 

@@ -15,10 +15,8 @@ namespace System.DirectoryServices.ActiveDirectory
     {
         public DirectoryContext(DirectoryContextType contextType, string name)
         {
-            ContextType = contextType;
             Name = name;
         }
-        public DirectoryContextType ContextType { get; }
         public string Name { get; }
     }
 

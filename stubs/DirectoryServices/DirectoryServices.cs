@@ -1,7 +1,6 @@
 // Stand-in for the System.DirectoryServices members that FenriRio.Net.AdUtility and Tray Users
 // call, which Mono leaves unimplemented. Binds, searches and changes go to the domain controller
 // through Novell.Directory.Ldap; only the members those callers use are here.
-using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Collections.Specialized;
@@ -105,7 +104,7 @@ namespace System.DirectoryServices
         public TimeSpan ServerPageTimeLimit { get; set; }
         public SortOption Sort { get; set; } = new SortOption(null, SortDirection.Ascending);
 
-        public SearchResult FindOne() => FindAll().Cast<SearchResult>().FirstOrDefault();
+        public SearchResult FindOne() => FindAll().FirstOrDefault();
 
         public SearchResultCollection FindAll()
         {

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.DirectoryServices;
 using System.DirectoryServices.ActiveDirectory;
+using System.Net;
 using System.Runtime.InteropServices;
 using System.Security.Principal;
 
@@ -180,7 +181,7 @@ namespace FenriRio.Net.AdUtility
                     isDotted = serverName;
 
                 // Start comparison using NetBIOS name and Full name.
-                if (domainController.Name.ToLower().Split('.')[0] == isDotted.Trim().ToLower())
+                if (domainController.Name.ToLower().Split('.')[0] == serverName.Trim().ToLower())
                 {
                     results = true;
                     break;
@@ -190,7 +191,13 @@ namespace FenriRio.Net.AdUtility
                     results = true;
                     break;
                 }
-                if (domainController.Name.ToLower() == serverName.ToLower())
+                if (domainController.Name.ToLower() == serverName.Trim().ToLower())
+                {
+                    results = true;
+                    break;
+                }
+                // An IP address is compared with the addresses that the controller's name resolves to.
+                if (IPAddress.TryParse(serverName.Trim(), out IPAddress address) && Array.IndexOf(Dns.GetHostAddresses(domainController.Name), address) >= 0)
                 {
                     results = true;
                     break;

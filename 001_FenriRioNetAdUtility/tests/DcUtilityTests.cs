@@ -6,11 +6,12 @@ using Xunit;
 public class DcUtilityTests
 {
     [Fact]
-    public void FindsControllersOfTheCurrentDomainByShortOrFullName()
+    public void FindsControllersOfTheCurrentDomainByShortOrFullNameOrAddress()
     {
         Assert.True(DcUtility.DomainControllerExistsInDomain("server9;DC1"));
         Assert.True(DcUtility.DomainControllerExistsInDomain("server9,dc1.EXAMPLE.test", ","));
         Assert.True(DcUtility.DomainControllerExistsInDomain(new[] { "server9", " dc1 " }, null, null, null));
+        Assert.True(DcUtility.DomainControllerExistsInDomain("server9; 127.0.0.1"));
         Assert.False(DcUtility.DomainControllerExistsInDomain("server9;server10"));
         Assert.False(DcUtility.DomainControllerExistsInDomain("dc1;server9", ","));
     }

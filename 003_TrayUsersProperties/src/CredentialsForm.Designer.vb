@@ -64,7 +64,7 @@ Partial Class CredentialsForm
         Me.lblUser.Name = "lblUser"
         Me.lblUser.Size = New System.Drawing.Size(53, 13)
         Me.lblUser.TabIndex = 3
-        Me.lblUser.Text = "Username"
+        Me.lblUser.Text = "Password"
         '
         'txtUser
         '

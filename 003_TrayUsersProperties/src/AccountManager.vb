@@ -74,7 +74,7 @@ Friend Class AccountManager
 
         Try
             Dim sDomain As String = dc.Domain.Name
-            Dim dce As New DirectoryContext(DirectoryContextType.Domain, sDomain)
+            Dim dce As New DirectoryContext(DirectoryContextType.Domain, sDomain, szUser, szPwd)
             Dim d As Domain = Domain.GetDomain(dce)
             Dim de As DirectoryEntry = d.GetDirectoryEntry
             Dim dad As New DomainPasswordPolicy(de)

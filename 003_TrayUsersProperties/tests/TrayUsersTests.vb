@@ -30,22 +30,24 @@ Public Class TrayUsersTests
         Next
     End Sub
 
-    ' Runs action, closing each message box that it shows; returns their texts.
+    ' Runs action, closing each message box and balloon tip that it shows; returns their texts.
     Private Shared Function MessagesShownBy(ByVal action As Action) As List(Of String)
         Dim shown As New List(Of String)
+        Dim collect As Action = Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                        Dim text As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                        If text IsNot Nothing OrElse f.GetType().Name = "BalloonWindow" Then
+                                            shown.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
+                                            f.Close()
+                                        End If
+                                    Next
+                                End Sub
         Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                       Dim text As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                                       If text IsNot Nothing Then
-                                           shown.Add(CStr(text.GetValue(f)))
-                                           f.Close()
-                                       End If
-                                   Next
-                               End Sub
+        AddHandler timer.Tick, Sub() collect()
         timer.Start()
         action()
         timer.Dispose()
+        collect()
         Return shown
     End Function
 
@@ -92,9 +94,10 @@ Public Class TrayUsersTests
         Dim dc As DomainController = Domain.GetCurrentDomain().DomainControllers(0)
         Dim names As String() = {"not run"}
 
+        ' The policy lookup is the first to bind with the credentials given.
         Dim shown As List(Of String) = MessagesShownBy(Sub() names = New AccountManager().FindAccountNames(dc, "nobody@example.test", "wrong"))
         Assert.Null(names)
-        Assert.Equal({"Connection to domain controller dc1.example.test failed.  Provide valid credentials through Options menu."}, shown)
+        Assert.Equal({"Error getting global policy for determining lockout conditions."}, shown)
         Assert.False(form.IsReady)
 
         shown = MessagesShownBy(Sub() names = New AccountManager().FindAccountNames(dc, "nobody@example.test", "wrong"))
@@ -108,6 +111,7 @@ Public Class TrayUsersTests
         Dim dlg As New CredentialsForm
         dlg.SetCredentials("alice", "old")
         dlg.Show()
+        Assert.Equal("Password", dlg.Controls.Cast(Of Control)().Single(Function(c) TypeOf c Is Label AndAlso c.Top > dlg.Controls("txtUser").Top AndAlso c.Top < dlg.Controls("txtPwd").Top).Text)
         dlg.Controls("txtPwd").Text = ""
         Dim ok As Button = CType(dlg.Controls("btnOK"), Button)
 

@@ -13,11 +13,16 @@ namespace System.DirectoryServices.ActiveDirectory
 
     public class DirectoryContext
     {
-        public DirectoryContext(DirectoryContextType contextType, string name)
+        /// <summary>A null username binds as the current login.</summary>
+        public DirectoryContext(DirectoryContextType contextType, string name, string username, string password)
         {
             Name = name;
+            UserName = username;
+            Password = password;
         }
         public string Name { get; }
+        internal string UserName { get; }
+        internal string Password { get; }
     }
 
     public class ActiveDirectoryOperationException : Exception
@@ -27,7 +32,13 @@ namespace System.DirectoryServices.ActiveDirectory
 
     public class Domain
     {
-        internal Domain(string name) { Name = name; }
+        readonly DirectoryContext context;
+
+        internal Domain(string name, DirectoryContext context = null)
+        {
+            Name = name;
+            this.context = context;
+        }
 
         public string Name { get; }
 
@@ -37,7 +48,7 @@ namespace System.DirectoryServices.ActiveDirectory
                 return new Domain(DnsName(c.RootDse("defaultNamingContext")));
         }
 
-        public static Domain GetDomain(DirectoryContext context) => new Domain(context.Name);
+        public static Domain GetDomain(DirectoryContext context) => new Domain(context.Name, context);
 
         /// <summary>The computer objects with the SERVER_TRUST_ACCOUNT bit of userAccountControl.</summary>
         public DomainControllerCollection DomainControllers
@@ -51,7 +62,7 @@ namespace System.DirectoryServices.ActiveDirectory
             }
         }
 
-        public DirectoryEntry GetDirectoryEntry() => new DirectoryEntry("LDAP://" + Name + "/" + DistinguishedName(Name));
+        public DirectoryEntry GetDirectoryEntry() => new DirectoryEntry("LDAP://" + Name + "/" + DistinguishedName(Name), context?.UserName, context?.Password);
 
         internal static string CurrentDomainName() => Environment.GetEnvironmentVariable("USERDNSDOMAIN")
             ?? throw new ActiveDirectoryOperationException("Current security context is not associated with an Active Directory domain or forest.");

@@ -106,8 +106,8 @@ Friend Class AccountManager
     End Function
 
     ''' <summary>
-    ''' Returns the cn of each match sorted ascending, or Nothing when nothing matches or the filter
-    ''' or connection fails.
+    ''' Returns the sAMAccountName of each match sorted ascending, or Nothing when nothing matches or
+    ''' the filter or connection fails.
     ''' </summary>
     Public Function FindAccountNames(ByVal dc As DomainController, ByVal szUser As String, ByVal szPwd As String) As String()
         Dim filter As String = GetLockoutTime(dc, szUser, szPwd)
@@ -155,18 +155,18 @@ Friend Class AccountManager
 
                 Search.Filter = filter
                 Search.PropertiesToLoad.Add("userPrincipalName")
-                Search.PropertiesToLoad.Add("cn")
+                Search.PropertiesToLoad.Add("sAMAccountName")
                 ' Setting PageSize turns on paged results, so more rows than the server's size
                 ' limit can come back.
                 Search.PageSize = 1000
                 Search.ServerPageTimeLimit = TimeSpan.FromSeconds(3)
-                Search.Sort = New SortOption("cn", SortDirection.Ascending)
+                Search.Sort = New SortOption("sAMAccountName", SortDirection.Ascending)
 
                 res = Search.FindAll
 
                 Try
                     For Each result As SearchResult In res
-                        sBuffer = sBuffer & result.Properties("cn")(0) & "%"
+                        sBuffer = sBuffer & result.Properties("sAMAccountName")(0) & "%"
                     Next
                 Finally
                     If res IsNot Nothing Then

@@ -8,7 +8,8 @@ Imports Tray_Users.Properties
 Imports Xunit
 
 ' Runs against the stand-in domain EXAMPLE.TEST (stubs/ad-dc): alice, bob and dave are enabled
-' users, carol is disabled and locked out, and three wrong passwords lock an account.
+' users (dave's cn is Dave Jones), carol is disabled and locked out, and three wrong passwords lock
+' an account.
 Public Class TrayUsersTests
 
     Private Shared ReadOnly Admin As String = Environment.GetEnvironmentVariable("AD_ADMIN")

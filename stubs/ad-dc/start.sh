@@ -18,7 +18,8 @@ tool forest directory_service dsheuristics 0000002
 for nc in DC=example,DC=test CN=Partitions,CN=Configuration,DC=example,DC=test CN=Schema,CN=Configuration,DC=example,DC=test; do
   tool dsacl set --objectdn="$nc" --sddl='(A;CI;RPLCLORC;;;AN)'
 done
-for user in alice bob carol dave; do tool user create "$user" 'Passw0rd!User'; done
+for user in alice bob carol; do tool user create "$user" 'Passw0rd!User'; done
+tool user create dave 'Passw0rd!User' --given-name=Dave --surname=Jones
 tool user disable carol
 samba -s "$dir/etc/smb.conf"
 for i in $(seq 50); do ldapsearch -x -H ldap://127.0.0.1 -s base -b '' >/dev/null 2>&1 && break; sleep 0.2; done

@@ -172,13 +172,13 @@ namespace FenriRio.Net.AdUtility
             foreach (DomainController domainController in domain.DomainControllers)
             {
                 // Check to see if the user enter a phrase with a deilim
-                string isDotted = null;
+                string shortName = null;
                 if (serverName.Contains("."))
                 {
-                    isDotted = serverName.Split('.')[0];
+                    shortName = serverName.Split('.')[0];
                 }
                 else
-                    isDotted = serverName;
+                    shortName = serverName;
 
                 // Start comparison using NetBIOS name and Full name.
                 if (domainController.Name.ToLower().Split('.')[0] == serverName.Trim().ToLower())
@@ -186,7 +186,7 @@ namespace FenriRio.Net.AdUtility
                     results = true;
                     break;
                 }
-                if (domainController.Name.ToLower() == isDotted.Trim().ToLower())
+                if (domainController.Name.ToLower() == shortName.Trim().ToLower())
                 {
                     results = true;
                     break;

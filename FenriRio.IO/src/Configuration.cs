@@ -18,34 +18,27 @@ namespace FenriRio.IO
         /// <returns>Return if exists, success or not</returns>
         public static bool WriteTo(string type, string content, string filelocation)
         {
-            bool result = false;
-            result = WriteToString(filelocation, type, Encrypter(content.ToString()));            
-
-            return result;
+            return WriteToString(filelocation, type, Encrypter(content.ToString()));
         }
 
         public static bool WriteTo(string type, string content)
         {
-            bool result = false;
-
-            result = WriteToString(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData).ToString() + "\\" + System.Windows.Forms.Application.ProductName.ToString() + "\\credentials.lic",type, Encrypter(content.ToString()));
-
-            return result;
+            return WriteToString(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + "\\" + System.Windows.Forms.Application.ProductName + "\\credentials.lic",type, Encrypter(content.ToString()));
         }
 
         public static bool InitLicFile()
         {
             bool result = false;
 
-            if (System.IO.File.Exists(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData).ToString() + "\\" + System.Windows.Forms.Application.ProductName.ToString() + "\\credentials.lic") == true)
+            if (System.IO.File.Exists(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + "\\" + System.Windows.Forms.Application.ProductName + "\\credentials.lic") == true)
             {
                 result = true;
             }
             else
             {
-                    System.IO.Directory.CreateDirectory(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData).ToString() + "\\" + System.Windows.Forms.Application.ProductName.ToString() + ""); 
-                    System.IO.TextWriter tw = new System.IO.StreamWriter(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData).ToString() + 
-                        "\\" + System.Windows.Forms.Application.ProductName.ToString() + "\\credentials.lic");
+                    System.IO.Directory.CreateDirectory(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + "\\" + System.Windows.Forms.Application.ProductName); 
+                    System.IO.TextWriter tw = new System.IO.StreamWriter(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + 
+                        "\\" + System.Windows.Forms.Application.ProductName + "\\credentials.lic");
                     tw.WriteLine(Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0") + ";" + Encrypter("0"));   
                     tw.Close();
                     result = false;
@@ -66,31 +59,31 @@ namespace FenriRio.IO
             {
                 string content = ReadFromString(filelocation);
                 //Split content
-                Array SplitArray = content.Split(';');
+                string[] SplitArray = content.Split(';');
 
                 if (type == "ad")
                 {
-                    result = Decrypter(SplitArray.GetValue(0).ToString());
+                    result = Decrypter(SplitArray[0]);
                 }
                 else if (type == "dc")
                 {
-                    result = Decrypter(SplitArray.GetValue(1).ToString());
+                    result = Decrypter(SplitArray[1]);
                 }
                 else if (type == "uid")
                 {
-                    result = Decrypter(SplitArray.GetValue(2).ToString());
+                    result = Decrypter(SplitArray[2]);
                 }
                 else if (type == "pw")
                 {
-                    result = Decrypter(SplitArray.GetValue(3).ToString());
+                    result = Decrypter(SplitArray[3]);
                 }
                 else if (type == "guid")
                 {
-                    result = Decrypter(SplitArray.GetValue(4).ToString());
+                    result = Decrypter(SplitArray[4]);
                 }
                 else if (type == "auth")
                 {
-                    result = Decrypter(SplitArray.GetValue(5).ToString());
+                    result = Decrypter(SplitArray[5]);
                 }
                 else
                 {
@@ -111,33 +104,33 @@ namespace FenriRio.IO
           
             try
             {
-                string content = ReadFromString(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData).ToString() + "\\" + System.Windows.Forms.Application.ProductName.ToString() + "\\credentials.lic");
+                string content = ReadFromString(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + "\\" + System.Windows.Forms.Application.ProductName + "\\credentials.lic");
                 //Split content
-                Array SplitArray = content.Split(';');
+                string[] SplitArray = content.Split(';');
 
                 if (type == "ad")
                 {
-                    result = Decrypter(SplitArray.GetValue(0).ToString());
+                    result = Decrypter(SplitArray[0]);
                 }
                 else if (type == "dc")
                 {
-                    result = Decrypter(SplitArray.GetValue(1).ToString());
+                    result = Decrypter(SplitArray[1]);
                 }
                 else if (type == "uid")
                 {
-                    result = Decrypter(SplitArray.GetValue(2).ToString());
+                    result = Decrypter(SplitArray[2]);
                 }
                 else if (type == "pw")
                 {
-                    result = Decrypter(SplitArray.GetValue(3).ToString());
+                    result = Decrypter(SplitArray[3]);
                 }
                 else if (type == "guid")
                 {
-                    result = Decrypter(SplitArray.GetValue(4).ToString());
+                    result = Decrypter(SplitArray[4]);
                 }
                 else if (type == "auth")
                 {
-                    result = Decrypter(SplitArray.GetValue(5).ToString());
+                    result = Decrypter(SplitArray[5]);
                 }
                 else
                 {
@@ -153,7 +146,7 @@ namespace FenriRio.IO
         }
 
         /// <summary>
-        /// Core to write file[2]
+        /// Core to write file
         /// </summary>
         /// <param name="path"></param>
         /// <param name="type"></param>
@@ -168,36 +161,36 @@ namespace FenriRio.IO
             {
                 string content_result = ReadFromString(path);
                 //Split content
-                Array SplitArray = content_result.Split(';');
+                string[] SplitArray = content_result.Split(';');
 
                 if (type == "ad")
                 {
-                    ReStr = content.ToString() + ";" + SplitArray.GetValue(1) + ";" + SplitArray.GetValue(2) + ";" + SplitArray.GetValue(3) + ";" + SplitArray.GetValue(4) + ";" + SplitArray.GetValue(5);
+                    ReStr = content + ";" + SplitArray[1] + ";" + SplitArray[2] + ";" + SplitArray[3] + ";" + SplitArray[4] + ";" + SplitArray[5];
                     result = true;
                 }
                 else if (type == "dc")
                 {
-                    ReStr = SplitArray.GetValue(0) + ";" + content.ToString() + ";" + SplitArray.GetValue(2) + ";" + SplitArray.GetValue(3) + ";" + SplitArray.GetValue(4) + ";" + SplitArray.GetValue(5);
+                    ReStr = SplitArray[0] + ";" + content + ";" + SplitArray[2] + ";" + SplitArray[3] + ";" + SplitArray[4] + ";" + SplitArray[5];
                     result = true;
                 }
                 else if (type == "uid")
                 {
-                    ReStr = SplitArray.GetValue(0) + ";" + SplitArray.GetValue(1) + ";" + content.ToString() + ";" + SplitArray.GetValue(3) + ";" + SplitArray.GetValue(4) + ";" + SplitArray.GetValue(5);
+                    ReStr = SplitArray[0] + ";" + SplitArray[1] + ";" + content + ";" + SplitArray[3] + ";" + SplitArray[4] + ";" + SplitArray[5];
                     result = true;
                 }
                 else if (type == "pw")
                 {
-                    ReStr = SplitArray.GetValue(0) + ";" + SplitArray.GetValue(1) + ";" + SplitArray.GetValue(2) + ";" + content.ToString() + ";" + SplitArray.GetValue(4) + ";" + SplitArray.GetValue(5);
+                    ReStr = SplitArray[0] + ";" + SplitArray[1] + ";" + SplitArray[2] + ";" + content + ";" + SplitArray[4] + ";" + SplitArray[5];
                     result = true;
                 }
                 else if (type == "guid")
                 {
-                    ReStr = SplitArray.GetValue(0) + ";" + SplitArray.GetValue(1) + ";" + SplitArray.GetValue(2) + ";" + SplitArray.GetValue(3) + ";" + content.ToString() + ";" + SplitArray.GetValue(5);
+                    ReStr = SplitArray[0] + ";" + SplitArray[1] + ";" + SplitArray[2] + ";" + SplitArray[3] + ";" + content + ";" + SplitArray[5];
                     result = true;
                 }
                 else if (type == "auth")
                 {
-                    ReStr = SplitArray.GetValue(0) + ";" + SplitArray.GetValue(1) + ";" + SplitArray.GetValue(2) + ";" + SplitArray.GetValue(3) + ";" + SplitArray.GetValue(4) + ";" + content.ToString();
+                    ReStr = SplitArray[0] + ";" + SplitArray[1] + ";" + SplitArray[2] + ";" + SplitArray[3] + ";" + SplitArray[4] + ";" + content;
                     result = true;
                 }
                 else

@@ -10,7 +10,7 @@ Friend Class AccountManager
     ''' as the current login. Returns False on any bind, search or write failure, or when no account
     ''' matches.
     ''' </summary>
-    Public Function ForcePasswordChange(ByVal dc As DomainController, ByVal szAccount As String, ByVal szUser As String, ByVal szPwd As String) As Boolean
+    Public Function UnlockAccount(ByVal dc As DomainController, ByVal szAccount As String, ByVal szUser As String, ByVal szPwd As String) As Boolean
         Dim filter As String = "(sAMAccountName=" + EscapeFilterValue(szAccount) + ")"
 
         Dim Search As DirectorySearcher = Nothing
@@ -68,7 +68,7 @@ Friend Class AccountManager
     ''' Builds the filter for locked, enabled user accounts; returns an empty string if reading the
     ''' domain fails before a filter is set.
     ''' </summary>
-    Private Function GetLockoutTime(ByVal dc As DomainController, ByVal szUser As String, ByVal szPwd As String) As String
+    Private Function GetLockoutFilter(ByVal dc As DomainController, ByVal szUser As String, ByVal szPwd As String) As String
         Dim filter As String = String.Empty
 
 
@@ -77,13 +77,13 @@ Friend Class AccountManager
             Dim dce As New DirectoryContext(DirectoryContextType.Domain, sDomain, szUser, szPwd)
             Dim d As Domain = Domain.GetDomain(dce)
             Dim de As DirectoryEntry = d.GetDirectoryEntry
-            Dim dad As New DomainPasswordPolicy(de)
+            Dim policy As New DomainPasswordPolicy(de)
 
             ' The bitwise-AND matching rule with 2 excludes disabled accounts; lockoutTime>=1
             ' keeps only accounts with a lockout recorded.
             filter = "(&(objectClass=User)(objectCategory=person)(!userAccountControl:1.2.840.113556.1.4.803:=2)" _
                                      + "(lockoutTime>=1))"
-            Dim sp As TimeSpan = dad.MaxPasswordAge
+            Dim sp As TimeSpan = policy.MaxPasswordAge
             ' MaxValue means passwords never expire, so no time bound is added. Otherwise a 42-day
             ' maximum age keeps only accounts with a bad password in the last 42 days.
             If sp <> TimeSpan.MaxValue Then
@@ -110,7 +110,7 @@ Friend Class AccountManager
     ''' the filter or connection fails.
     ''' </summary>
     Public Function FindAccountNames(ByVal dc As DomainController, ByVal szUser As String, ByVal szPwd As String) As String()
-        Dim filter As String = GetLockoutTime(dc, szUser, szPwd)
+        Dim filter As String = GetLockoutFilter(dc, szUser, szPwd)
 
         Dim Search As DirectorySearcher = Nothing
         Dim accounts As String() = Nothing
@@ -130,7 +130,7 @@ Friend Class AccountManager
             ' use credentials provided
             Try
                 Dim de As DirectoryEntry = _
-                    New DirectoryEntry("LDAP://" + dc.Name.ToString, szUser, szPwd)
+                    New DirectoryEntry("LDAP://" + dc.Name, szUser, szPwd)
                 Dim o As Object = de.NativeObject
 
                 Search = New DirectorySearcher(de)

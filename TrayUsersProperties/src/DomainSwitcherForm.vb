@@ -56,7 +56,7 @@ Public Class DomainSwitcherForm
 
     Private Sub OnUnlock(ByVal sender As Object, ByVal e As EventArgs)
         Dim name As String = CType(sender, ToolStripItem).Text
-        If m_Manager.ForcePasswordChange(m_DC, name, m_szUser, m_szPwd) Then
+        If m_Manager.UnlockAccount(m_DC, name, m_szUser, m_szPwd) Then
             TrayIcon.ShowBalloonTip(15, "Unlocked", name + " is unlocked.", ToolTipIcon.Info)
         Else
             TrayIcon.ShowBalloonTip(15, "Error", "Could not unlock " + name + ".", ToolTipIcon.Error)

@@ -58,7 +58,7 @@ Public Class TrayUsersTests
         Dim menu As ContextMenuStrip = form.TrayIcon.ContextMenuStrip
         Dim names As Func(Of String()) = Function() menu.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text).ToArray()
         For Each name As String In names().Where(Function(n) n <> "" AndAlso n <> "Options..." AndAlso n <> "Exit")
-            Assert.True(New AccountManager().ForcePasswordChange(Domain.GetCurrentDomain().DomainControllers(0), name, Admin, AdminPassword))
+            Assert.True(New AccountManager().UnlockAccount(Domain.GetCurrentDomain().DomainControllers(0), name, Admin, AdminPassword))
         Next
 
         menu.Show()
@@ -74,18 +74,18 @@ Public Class TrayUsersTests
     End Sub
 
     <Fact>
-    Public Sub ForcePasswordChangeUnlocksOnlyWithAnAdministratorsCredentials()
+    Public Sub UnlockAccountWorksOnlyWithAnAdministratorsCredentials()
         Dim dc As DomainController = Domain.GetCurrentDomain().DomainControllers(0)
         Dim manager As New AccountManager
         LockOut("bob")
         Assert.False(CanLogOn("bob", UserPassword))
 
-        Assert.False(manager.ForcePasswordChange(dc, "bob", Nothing, Nothing))
-        Assert.False(manager.ForcePasswordChange(dc, "bob", "nobody@example.test", "wrong"))
-        Assert.False(manager.ForcePasswordChange(dc, "nobody", Admin, AdminPassword))
+        Assert.False(manager.UnlockAccount(dc, "bob", Nothing, Nothing))
+        Assert.False(manager.UnlockAccount(dc, "bob", "nobody@example.test", "wrong"))
+        Assert.False(manager.UnlockAccount(dc, "nobody", Admin, AdminPassword))
         Assert.False(CanLogOn("bob", UserPassword))
 
-        Assert.True(manager.ForcePasswordChange(dc, "bob", Admin, AdminPassword))
+        Assert.True(manager.UnlockAccount(dc, "bob", Admin, AdminPassword))
         Assert.True(CanLogOn("bob", UserPassword))
     End Sub
 

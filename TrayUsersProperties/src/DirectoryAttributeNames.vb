@@ -3,20 +3,14 @@
 ''' </summary>
 Public NotInheritable Class DirectoryAttributeNames
 
-    Public Const MaxPwAge As String = "maxPwdAge"
-    Public Const MaxPwdAge As String = MaxPwAge
-    Public Const MinPwAge As String = "minPwdAge"
-    Public Const MinPwdAge As String = MinPwAge
+    Public Const MaxPwdAge As String = "maxPwdAge"
+    Public Const MinPwdAge As String = "minPwdAge"
     Public Const MinPwdLength As String = "minPwdLength"
     Public Const PwdHistoryLength As String = "pwdHistoryLength"
     Public Const LockoutDuration As String = "lockoutDuration"
     Public Const LockoutObservationWindow As String = "lockOutObservationWindow"
     Public Const LockoutThreshold As String = "lockoutThreshold"
     Public Const PwdProperties As String = "pwdProperties"
-
-    Public Const MaxPasswordAgeAttribute As String = MaxPwdAge
-    Public Const LockoutDurationAttribute As String = LockoutDuration
-    Public Const PasswordPropertiesAttribute As String = PwdProperties
 
     ' The filter that a domain root matches.
     Public Const ObjectFilter As String = "(objectClass=domainDNS)"

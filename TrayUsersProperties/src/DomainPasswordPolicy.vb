@@ -8,9 +8,8 @@ Public Class DomainPasswordPolicy
     ''' the load list below are not in that collection.
     ''' </summary>
     Public Sub New(ByVal domainRoot As DirectoryEntry)
-        Dim properties() As String = {DirectoryAttributeNames.MaxPwAge, DirectoryAttributeNames.MinPwAge, DirectoryAttributeNames.MinPwdLength, DirectoryAttributeNames.PwdHistoryLength, _
-            DirectoryAttributeNames.MaxPwdAge, DirectoryAttributeNames.LockoutDuration, DirectoryAttributeNames.LockoutObservationWindow, DirectoryAttributeNames.LockoutThreshold, DirectoryAttributeNames.PwdProperties, _
-            DirectoryAttributeNames.MinPwdAge}
+        Dim properties() As String = {DirectoryAttributeNames.MaxPwdAge, DirectoryAttributeNames.MinPwdAge, DirectoryAttributeNames.MinPwdLength, DirectoryAttributeNames.PwdHistoryLength, _
+            DirectoryAttributeNames.LockoutDuration, DirectoryAttributeNames.LockoutObservationWindow, DirectoryAttributeNames.LockoutThreshold, DirectoryAttributeNames.PwdProperties}
 
 
         ' Base scope tests only domainRoot itself, so FindOne returns Nothing when that object
@@ -40,7 +39,7 @@ Public Class DomainPasswordPolicy
 
     Public ReadOnly Property MaxPasswordAge() As TimeSpan
         Get
-            Dim attrName As String = DirectoryAttributeNames.MaxPasswordAgeAttribute
+            Dim attrName As String = DirectoryAttributeNames.MaxPwdAge
             If mDomainPropertyCollection.Contains(attrName) Then
                 Dim ticks As Long = Val(mDomainPropertyCollection(attrName)(0))
                 ' A missing value or zero gives TimeSpan.MaxValue.
@@ -53,7 +52,7 @@ Public Class DomainPasswordPolicy
     End Property
     Public ReadOnly Property LockoutDuration() As TimeSpan
         Get
-            Dim attrName As String = DirectoryAttributeNames.LockoutDurationAttribute
+            Dim attrName As String = DirectoryAttributeNames.LockoutDuration
             If mDomainPropertyCollection.Contains(attrName) Then
                 Dim ticks As Long = Val(mDomainPropertyCollection(attrName)(0))
                 If ticks > 0 Then
@@ -67,7 +66,7 @@ Public Class DomainPasswordPolicy
 
     Public ReadOnly Property PasswordFlags() As PasswordProperties
         Get
-            Dim attrName As String = DirectoryAttributeNames.PasswordPropertiesAttribute
+            Dim attrName As String = DirectoryAttributeNames.PwdProperties
             Return DirectCast(mDomainPropertyCollection(attrName)(0), PasswordProperties)
         End Get
     End Property

@@ -22,7 +22,7 @@ Partial Class CredentialsForm
         Me.lblAccount = New System.Windows.Forms.Label
         Me.btnCancel = New System.Windows.Forms.Button
         Me.btnOK = New System.Windows.Forms.Button
-        Me.lblUser = New System.Windows.Forms.Label
+        Me.lblPwd = New System.Windows.Forms.Label
         Me.txtUser = New System.Windows.Forms.TextBox
         Me.txtPwd = New System.Windows.Forms.TextBox
         Me.SuspendLayout()
@@ -57,14 +57,14 @@ Partial Class CredentialsForm
         Me.btnOK.UseVisualStyleBackColor = True
         AddHandler Me.btnOK.Click, AddressOf Me.OnOK
         '
-        'lblUser
+        'lblPwd
         '
-        Me.lblUser.AutoSize = True
-        Me.lblUser.Location = New System.Drawing.Point(10, 54)
-        Me.lblUser.Name = "lblUser"
-        Me.lblUser.Size = New System.Drawing.Size(53, 13)
-        Me.lblUser.TabIndex = 3
-        Me.lblUser.Text = "Password"
+        Me.lblPwd.AutoSize = True
+        Me.lblPwd.Location = New System.Drawing.Point(10, 54)
+        Me.lblPwd.Name = "lblPwd"
+        Me.lblPwd.Size = New System.Drawing.Size(53, 13)
+        Me.lblPwd.TabIndex = 3
+        Me.lblPwd.Text = "Password"
         '
         'txtUser
         '
@@ -90,7 +90,7 @@ Partial Class CredentialsForm
         Me.ClientSize = New System.Drawing.Size(260, 132)
         Me.Controls.Add(Me.txtPwd)
         Me.Controls.Add(Me.txtUser)
-        Me.Controls.Add(Me.lblUser)
+        Me.Controls.Add(Me.lblPwd)
         Me.Controls.Add(Me.btnOK)
         Me.Controls.Add(Me.btnCancel)
         Me.Controls.Add(Me.lblAccount)
@@ -112,7 +112,7 @@ Partial Class CredentialsForm
     Private lblAccount As System.Windows.Forms.Label
     Private btnCancel As System.Windows.Forms.Button
     Private btnOK As System.Windows.Forms.Button
-    Private lblUser As System.Windows.Forms.Label
+    Private lblPwd As System.Windows.Forms.Label
     Private txtUser As System.Windows.Forms.TextBox
     Private txtPwd As System.Windows.Forms.TextBox
 End Class

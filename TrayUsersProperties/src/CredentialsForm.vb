@@ -19,11 +19,11 @@ Public Class CredentialsForm
     ''' Prefills both boxes; these values are what UserName and Password return if the form closes
     ''' without OK or Cancel.
     ''' </summary>
-    Public Sub SetCredentials(ByVal szU As String, ByVal szP As String)
-        m_szUser = szU
-        m_szPwd = szP
+    Public Sub SetCredentials(ByVal szUser As String, ByVal szPwd As String)
+        m_szUser = szUser
+        m_szPwd = szPwd
         txtUser.Text = m_szUser
-        txtPwd.Text = szP
+        txtPwd.Text = szPwd
     End Sub
 
     Public ReadOnly Property UserName() As String
